@@ -1,8 +1,6 @@
 ' Stand-in for 3ware's tw_cli.exe and the RAID controller it talks to, neither of which exists
 ' here. For "/cN show all" it prints cN.txt from its own folder: the report of controller N, as set
 ' by whoever runs it, with CR LF line ends as tw_cli.exe prints them on Windows.
-Imports System.IO
-
 Module tw_cli
     Function Main(args As String()) As Integer
         ' Under MONO_IOMAP=all the path arrives as "DIR\tw_cli.exe", so '\' is read as '/'.

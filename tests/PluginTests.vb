@@ -3,7 +3,7 @@
 Public Class PluginTests
     Implements IDisposable
 
-    Private ReadOnly plugin As String = AppContext.BaseDirectory.Replace("tests/bin", "src/bin").Replace("net10.0", "net48") & "check_3ware.exe"
+    Private ReadOnly plugin As String = Built("src", "check_3ware.exe")
     Private ReadOnly folder As String = Directory.CreateTempSubdirectory("check3ware").FullName
 
     Private Const Healthy As String =
@@ -18,8 +18,13 @@ p1    OK            u1   465.76 GB   976773168   SN-B
 p2    NOT-PRESENT   -    -           -           -
 "
 
+    ' The net48 output of the project in the given folder, in the configuration the tests were built in.
+    Private Shared Function Built(project As String, exe As String) As String
+        Return AppContext.BaseDirectory.Replace("tests/bin", project & "/bin").Replace("net10.0", "net48") & exe
+    End Function
+
     Private Function Run(report As String, ParamArray args As String()) As (Output As String, Code As Integer)
-        File.Copy(AppContext.BaseDirectory.Replace("tests/bin", "stubs/bin").Replace("net10.0", "net48") & "tw_cli.exe", Path.Combine(folder, "tw_cli.exe"))
+        File.Copy(Built("stubs", "tw_cli.exe"), Path.Combine(folder, "tw_cli.exe"))
         If report IsNot Nothing Then File.WriteAllText(Path.Combine(folder, "c0.txt"), report)
         Return Start(args.Prepend("path=" & folder).ToArray())
     End Function
