@@ -17,6 +17,7 @@ p0    OK            u0   465.76 GB   976773168   SN-A
 p1    OK            u1   465.76 GB   976773168   SN-B
 p2    NOT-PRESENT   -    -           -           -
 "
+    Private Const HealthyStatus As String = "RAID OK: Ctrl: 9650SE-8LPML (224MB) - Unit u0 [RAID-5] Status: OK - Unit u1 [RAID-1] Status: VERIFYING - Disk p0 [u0] Status: OK - Disk p1 [u1] Status: OK"
 
     ' The net48 output of the project in the given folder, in the configuration the tests were built in.
     Private Shared Function Built(project As String, exe As String) As String
@@ -30,11 +31,7 @@ p2    NOT-PRESENT   -    -           -           -
     End Function
 
     Private Function Start(ParamArray args As String()) As (Output As String, Code As Integer)
-        Dim info As New ProcessStartInfo("mono") With {.RedirectStandardOutput = True}
-        info.ArgumentList.Add(plugin)
-        For Each arg As String In args
-            info.ArgumentList.Add(arg)
-        Next
+        Dim info As New ProcessStartInfo("mono", args.Prepend(plugin)) With {.RedirectStandardOutput = True}
         info.Environment("MONO_IOMAP") = "all"
         Using p As Process = Process.Start(info)
             Dim output As String = p.StandardOutput.ReadToEnd()
@@ -45,8 +42,7 @@ p2    NOT-PRESENT   -    -           -           -
 
     <Fact>
     Public Sub HealthyControllerIsOk()
-        Assert.Equal(("RAID OK: Ctrl: 9650SE-8LPML (224MB) - Unit u0 [RAID-5] Status: OK - Unit u1 [RAID-1] Status: VERIFYING - " &
-                      "Disk p0 [u0] Status: OK - Disk p1 [u1] Status: OK", 0), Run(Healthy))
+        Assert.Equal((HealthyStatus, 0), Run(Healthy))
     End Sub
 
     <Fact>
@@ -75,7 +71,7 @@ p2    NOT-PRESENT   -    -           -           -
         Dim result = Run(Healthy, "debug")
         Assert.StartsWith("Path: " & folder & vbLf & "Args: /c0 show all" & vbLf & "Timeout: 15" & vbLf, result.Output)
         Assert.Contains("p2    NOT-PRESENT", result.Output)
-        Assert.EndsWith(vbLf & "RAID OK: Ctrl: 9650SE-8LPML (224MB) - Unit u0 [RAID-5] Status: OK - Unit u1 [RAID-1] Status: VERIFYING - Disk p0 [u0] Status: OK - Disk p1 [u1] Status: OK", result.Output)
+        Assert.EndsWith(vbLf & HealthyStatus, result.Output)
         Assert.Equal(0, result.Code)
     End Sub
 
