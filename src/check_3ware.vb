@@ -167,7 +167,7 @@ Module check_3ware
 
             ' Setting up Nagios output message
 
-            Dim returnOutput As String = "NotSet"
+            Dim returnOutput As String = ""
             ReturnCode = OK
             Dim myCtrl As Controler = Nothing
             Dim myUnit As Unit = Nothing
@@ -177,7 +177,7 @@ Module check_3ware
             ' reports items in the order tw_cli printed them.
             For i = ctrlStack.ToArray.GetUpperBound(0) To 0 Step -1
                 myCtrl = ctrlStack.ToArray()(i)
-                returnOutput = "Ctrl: " & myCtrl.Model & " (" & myCtrl.Memory & ") - "
+                returnOutput = returnOutput & "Ctrl: " & myCtrl.Model & " (" & myCtrl.Memory & ") - "
                 If myCtrl.FailedUnits > 0 Then
                     returnOutput = returnOutput & myCtrl.FailedUnits & "/" & myCtrl.NumOfUnits & " Units failed - "
                     ReturnCode = CRITICAL
@@ -205,6 +205,9 @@ Module check_3ware
                 returnOutput = returnOutput & " - "
             Next
 
+            ' Nothing was read, e.g. tw_cli printed an error instead of a report.
+            If returnOutput = "" Then ExitToNagios(UNKNOWN, "UNKNOWN: No controller, unit or disk found in tw_cli.exe output")
+
             ' Every entry ends with " - ", and the last three characters are cut off.
             ExitToNagios(ReturnCode, returnOutput.Substring(0, returnOutput.Length - 3))
 
@@ -218,7 +221,7 @@ Module check_3ware
     Public Function callTwCli(ByVal path As String, ByVal cmdArgs As String) As String
         Try
             ' A directory may be given, e.g. "C:\tools" becomes "C:\tools\tw_cli.exe".
-            If Not path.EndsWith("\tw_cli.exe") Then
+            If Not path.ToLower.EndsWith("tw_cli.exe") Then
                 path = path & "\tw_cli.exe"
             End If
 

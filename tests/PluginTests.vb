@@ -93,6 +93,7 @@ p2    NOT-PRESENT   -    -           -           -
         Assert.Equal(3, noPath.Code)
         Assert.Equal(("UNKNOWN: File not found (" & folder & "\tw_cli.exe)", 3), Start("path=" & folder))
         Assert.Equal(("UNKNOWN: Internal Plugin Error. Index was outside the bounds of the array.", 3), Run(Healthy.Replace("976773168   SN-B", "")))
+        Assert.Equal(("UNKNOWN: No controller, unit or disk found in tw_cli.exe output", 3), Start("path=" & folder, "args=/c1 show all"))
         Dim badTimeout = Start("path=" & folder, "timeout=abc")
         Assert.StartsWith("UNKNOWN: Internal Plugin Error. ", badTimeout.Output)
         Assert.Equal(3, badTimeout.Code)
